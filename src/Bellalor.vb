@@ -42,7 +42,8 @@ Public Class Bellalor
         Dim Product_Qty As Integer = 0
         Dim Product_Discount As Double = 0
         Dim Loyalty_Amount As Double = 0
-        Dim FileName, FullFileName As String
+        Dim FileName, FullFileName, Bill_Title As String
+        Dim myStream1 As FileStream = Nothing
         Dim TestType() As String
 
         Dim ItemLoopCount As Integer
@@ -54,13 +55,12 @@ Public Class Bellalor
             ' the error text built in the Catch shows which stage failed.
             CalculatedROD = "1"
             If Not Directory.Exists(Print_FilePath) Then Directory.CreateDirectory(Print_FilePath)
-            ' Print_Type is overwritten here. "Bill" becomes "Invoice" and every other value
-            ' becomes "TAX INVOICE". Type reads this same field, so every later check and the
-            ' title printed below see the remapped text.
+            ' The title printed below: "Bill" gives "Invoice" and every other value "TAX INVOICE".
+            ' Type keeps the value the host set, for the copy and test print checks.
             If Print_Type = "Bill" Then
-                Print_Type = "Invoice"
+                Bill_Title = "Invoice"
             Else
-                Print_Type = "TAX INVOICE"
+                Bill_Title = "TAX INVOICE"
             End If
             'Open connection
             CalculatedROD = "2"
@@ -115,7 +115,7 @@ Public Class Bellalor
             FullFileName = Print_FilePath & "\" & FileName & ".txt"
             ' FileMode.Create overwrites an earlier file with the same name. For example, series
             ' "A" and number 123 give A123.txt, which is rewritten on every print.
-            Dim myStream1 As New FileStream(FullFileName, FileMode.Create, FileAccess.Write, FileShare.Write)
+            myStream1 = New FileStream(FullFileName, FileMode.Create, FileAccess.Write, FileShare.Write)
             Dim file As New StreamWriter(myStream1)
 
             CalculatedROD = "12"
@@ -185,7 +185,7 @@ Public Class Bellalor
             End If
             file.WriteLine(sb2.ToString.PadLeft(CDbl(LineFeed / 2 + (sb2.ToString.Length / 2))))
 
-            file.WriteLine(Type.PadLeft(CDbl(LineFeed / 2 + (Type.Length / 2))))
+            file.WriteLine(Bill_Title.PadLeft(CDbl(LineFeed / 2 + (Bill_Title.Length / 2))))
 
             ' Writes 15 spaces, then 11 dashes (15 to 25 inclusive), as a rule under the title.
             file.Write("".PadLeft(15))
@@ -350,6 +350,8 @@ Public Class Bellalor
             ' The error text ends with the last step marker, so the failing stage can be traced.
             PrintResult = Helper.FormatErrorMessage(ex, ErrorMsgFormat.FullException) & " - Error For Bellalor : " & CalculatedROD
         Finally
+            ' A print that fails after the file is opened still releases it.
+            If myStream1 IsNot Nothing Then myStream1.Close()
         End Try
         Return PrintResult
     End Function

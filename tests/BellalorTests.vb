@@ -73,15 +73,16 @@ Public Class BellalorTests
     End Sub
 
     <Theory>
-    <InlineData("1", "0", "2", True)>
-    <InlineData("0", "0", "2", False)>
-    <InlineData("1", "1", "2", False)>
-    <InlineData("1", "0", "", False)>
-    Public Sub CashDrawerOpensFirstOnlyWhenTheOptionsAskForIt(ByVal option91 As String, ByVal option154 As String, ByVal option92 As String, ByVal opens As Boolean)
+    <InlineData("1", "0", "2", "Bill", True)>
+    <InlineData("0", "0", "2", "Bill", False)>
+    <InlineData("1", "1", "2", "Bill", False)>
+    <InlineData("1", "0", "", "Bill", False)>
+    <InlineData("1", "0", "2", "BillCopy", False)>
+    Public Sub CashDrawerOpensFirstOnlyWhenTheOptionsAskForItAndNotForACopy(ByVal option91 As String, ByVal option154 As String, ByVal option92 As String, ByVal type As String, ByVal opens As Boolean)
         Insert("OptionValues", 2, 91, 7, option91)
         Insert("OptionValues", 2, 154, 7, option154)
         Insert("OptionValues", 2, 92, 7, option92)
-        Assert.Equal("1", Print("Bill"))
+        Assert.Equal("1", Print(type))
         Dim lines = File.ReadAllLines(PrintFile)
         Assert.Equal(opens, lines(0) = Chr(27) & "p1" & Chr(25) & Chr(120))
         Assert.StartsWith(Chr(27) & "G", lines(If(opens, 1, 0)))
