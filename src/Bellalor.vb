@@ -26,19 +26,19 @@ Public Class Bellalor
         'Declare the variables ===================================================================================================
         Dim xPrintDocument As New XmlDocument
         Dim ForCounter As Integer = 0
-        Dim LineFeed As Integer = 40
+        Dim LineWidth As Integer = 40
         Dim PrintLine, Item_Header, Item_Footer, CashDrawerSQ, Product_Description, Expiry_Date, ItemData As String
-        Dim Product_Price As Double
+        Dim Total_Amount As Double
         PrintLine = ""
         Product_Description = ""
-        Dim TestMrp, Deal_Pack, CalculatedROD As String
+        Dim TestMrp, Deal_Pack, PrintStep As String
         Dim Packs As Integer = 0
         Dim Services_Amount As Double = 0
         Dim CashDrawerNum, ProdCode, TestValue As String
         Deal_Pack = ""
         Dim RoundButton As Double, RodValue As Double = 0
         Dim FloorValue, CeilingValue As Double
-        Dim Name() As String
+        Dim ExpiryParts() As String
         Dim Product_Qty As Integer = 0
         Dim Product_Discount As Double = 0
         Dim Loyalty_Amount As Double = 0
@@ -51,9 +51,9 @@ Public Class Bellalor
         Try
             'Get the PrintedData
             ItemData = ""
-            ' CalculatedROD is a step marker, not a value: it is reassigned before each stage so
+            ' PrintStep is a step marker, not a value: it is reassigned before each stage so
             ' the error text built in the Catch shows which stage failed.
-            CalculatedROD = "1"
+            PrintStep = "1"
             If Not Directory.Exists(Print_FilePath) Then Directory.CreateDirectory(Print_FilePath)
             ' The title printed below: "Bill" gives "Invoice" and every other value "TAX INVOICE".
             ' Type keeps the value the host set, for the copy and test print checks.
@@ -63,10 +63,10 @@ Public Class Bellalor
                 Bill_Title = "TAX INVOICE"
             End If
             'Open connection
-            CalculatedROD = "2"
+            PrintStep = "2"
             Con = Helper.GetConnection
             If Con.State <> ConnectionState.Open Then Con.Open()
-            CalculatedROD = "3"
+            PrintStep = "3"
             'Get the BillPrintData
             ParamTable = New Hashtable
             ParamTable.Add("BDate", Print_TransactionDate)
@@ -74,27 +74,27 @@ Public Class Bellalor
             ParamTable.Add("BNumber", Print_TransactionNumber)
             ParamTable.Add("SCode", Print_StoreCode)
             'Get the BillPrint Header
-            CalculatedROD = "4"
+            PrintStep = "4"
             Dim BillCopyData, BillCopyItemData As String
             BillCopyData = BillPrintHelper.GetBillCopyHeader4Print(Con, ParamTable, 2)
-            CalculatedROD = "5"
+            PrintStep = "5"
             BillCopyItemData = BillPrintHelper.GetBillCopyDetail4Print(Con, ParamTable, 2)
-            Dim XDocument1 As New XmlDocument
-            XDocument1.LoadXml(BillCopyData)
-            Dim JDocument1 As New XmlDocument
-            JDocument1.LoadXml(BillCopyItemData)
-            CalculatedROD = "6"
+            Dim HeaderDocument As New XmlDocument
+            HeaderDocument.LoadXml(BillCopyData)
+            Dim ItemDocument As New XmlDocument
+            ItemDocument.LoadXml(BillCopyItemData)
+            PrintStep = "6"
             Dim XHeader As XmlNode
             Dim XProducts As XmlNodeList
             FileName = Print_TransactionSeries & Print_TransactionNumber
-            XHeader = XDocument1.DocumentElement.SelectSingleNode("//BillInfo/BillHeader")
-            XProducts = JDocument1.DocumentElement.SelectNodes("//BillInfo/Product")
+            XHeader = HeaderDocument.DocumentElement.SelectSingleNode("//BillInfo/BillHeader")
+            XProducts = ItemDocument.DocumentElement.SelectNodes("//BillInfo/Product")
 
-            CalculatedROD = "7"
+            PrintStep = "7"
             Dim ResultData, xFranName, StoreAddress As String
             Dim xStore As XmlNode
             ResultData = Fennoren.Web.Help.Helper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", Print_StoreCode)
-            CalculatedROD = "8"
+            PrintStep = "8"
             ' The store result must contain a StoreDetails element. Otherwise the raw result is
             ' thrown with the procedure name appended.
             If ResultData.Contains("<StoreDetails>") Then
@@ -104,21 +104,21 @@ Public Class Bellalor
             Else
                 Throw New ApplicationException(ResultData & " - ssp_GetStoreDetails4PrintOut")
             End If
-            CalculatedROD = "9"
+            PrintStep = "9"
             ' An empty brand name falls back to the client name from setup.
             If xStore.Attributes("StoreBrandName").Value <> String.Empty Then
                 xFranName = xStore.Attributes("StoreBrandName").Value
             Else
                 xFranName = Setup.GetClientName(Con)
             End If
-            CalculatedROD = "11"
+            PrintStep = "11"
             FullFileName = Print_FilePath & "\" & FileName & ".txt"
             ' FileMode.Create overwrites an earlier file with the same name. For example, series
             ' "A" and number 123 give A123.txt, which is rewritten on every print.
             myStream1 = New FileStream(FullFileName, FileMode.Create, FileAccess.Write, FileShare.Write)
             Dim file As New StreamWriter(myStream1)
 
-            CalculatedROD = "12"
+            PrintStep = "12"
             If Type <> "BillCopy" And Type <> "InvoiceCopy" Then
                 'Print Date Time
                 ForCounter = Helper.GetOptionValue(2, 91, Print_StoreCode, Con, Nothing)
@@ -138,14 +138,14 @@ Public Class Bellalor
             ' Centering pads to half the width plus half the text length. A 10-character name
             ' gives 20 + 5 = 25, so 15 spaces come first. The ESC G prefix is added after padding,
             ' so it is not counted in the width.
-            file.WriteLine(Chr(27) & "G" & xFranName.PadLeft(CDbl(LineFeed / 2 + (xFranName.Length / 2))))
+            file.WriteLine(Chr(27) & "G" & xFranName.PadLeft(CDbl(LineWidth / 2 + (xFranName.Length / 2))))
 
-            CalculatedROD = "13"
+            PrintStep = "13"
             Dim sb2 As New StringBuilder
             If xStore.Attributes("Address1").Value <> "" Then
                 sb2.Append(xStore.Attributes("Address1").Value & ",")
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineFeed / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
 
             sb2 = New StringBuilder
             ' City is compared as a number, so it must be numeric; a non-numeric value raises an
@@ -156,14 +156,14 @@ Public Class Bellalor
             If xStore.Attributes("Pincode").Value <> "" Then
                 sb2.Append("-" & xStore.Attributes("Pincode").Value & ",")
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineFeed / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
 
             sb2 = New StringBuilder
             If xStore.Attributes("LandLine").Value <> "" Then
                 sb2.Append("PH: " & xStore.Attributes("LandLine").Value)
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineFeed / 2 + (sb2.ToString.Length / 2))))
-            CalculatedROD = "14"
+            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
+            PrintStep = "14"
             sb2 = New StringBuilder
             sb2.Append("TIN#")
             ' In VB, a string compared with Nothing equals the empty string, so empty TIN, CST and
@@ -175,17 +175,17 @@ Public Class Bellalor
             If xStore.Attributes("CSTNumber").Value <> Nothing Then
                 sb2.Append(xStore.Attributes("CSTNumber").Value)
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineFeed / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
 
-            CalculatedROD = "15"
+            PrintStep = "15"
             sb2 = New StringBuilder
             sb2.Append("CIN NO.")
             If xStore.Attributes("DLNumber").Value <> Nothing Then
                 sb2.Append(xStore.Attributes("DLNumber").Value)
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineFeed / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
 
-            file.WriteLine(Bill_Title.PadLeft(CDbl(LineFeed / 2 + (Bill_Title.Length / 2))))
+            file.WriteLine(Bill_Title.PadLeft(CDbl(LineWidth / 2 + (Bill_Title.Length / 2))))
 
             ' Writes 15 spaces, then 11 dashes (15 to 25 inclusive), as a rule under the title.
             file.Write("".PadLeft(15))
@@ -198,13 +198,13 @@ Public Class Bellalor
             ' "Date: ".PadLeft(17) puts 11 spaces before the label.
             sb2.Append("Invoice#:" & FileName & " " & "Date: ".PadLeft(17) & XHeader.Attributes("BillDate").Value)
             file.WriteLine(sb2)
-            CalculatedROD = "16"
-            Dim tempPaymentTable As New Hashtable
-            For ForCounter = 1 To LineFeed
+            PrintStep = "16"
+            Dim TaxTable As New Hashtable
+            For ForCounter = 1 To LineWidth
                 file.Write("-")
             Next
             file.WriteLine()
-            CalculatedROD = "17"
+            PrintStep = "17"
             ' PadLeft only pads and never truncates, so a label longer than its width prints in
             ' full.
             PrintLine = PrintLine & "I.No "
@@ -213,7 +213,7 @@ Public Class Bellalor
             PrintLine = PrintLine & "Rate".PadLeft(8)
             PrintLine = PrintLine & "Amount".PadLeft(9)
             file.WriteLine(PrintLine)
-            CalculatedROD = "18"
+            PrintStep = "18"
             Dim strBarCodes() As String
             If Print_Type.Substring(0, 3) = "Tes" Then
                 strBarCodes = Print_Type.Split("|")
@@ -221,18 +221,18 @@ Public Class Bellalor
                 Product_Qty = Convert.ToInt32(strBarCodes(1))
                 Type = "TestPrint"
             End If
-            CalculatedROD = "19"
-            For ForCounter = 1 To LineFeed
+            PrintStep = "19"
+            For ForCounter = 1 To LineWidth
                 file.Write("-")
             Next
-            CalculatedROD = "20"
+            PrintStep = "20"
             file.WriteLine()
             Item_Header = BillPrintHelper.GetBillItemHeader(Print_StoreCode, Con)
             If Item_Header <> "" Then
                 file.WriteLine(Item_Header)
                 file.WriteLine("")
             End If
-            CalculatedROD = "21"
+            PrintStep = "21"
             ' Only positive quantities add to the printed total and to the pack count. Negative
             ' quantities go to Loyalty_Amount, and zero quantities add to neither.
             For Each xNode As XmlNode In XProducts
@@ -240,7 +240,7 @@ Public Class Bellalor
                 ItemLoopCount += 1
                 Dim Product_Name As String
                 If Val(xNode.Attributes("Quantity").Value) > 0 Then
-                    Product_Price += xNode.Attributes("Amount").Value
+                    Total_Amount += xNode.Attributes("Amount").Value
                     Packs += Val(xNode.Attributes("Quantity").Value)
                 End If
                 'Checking Loyalty Products
@@ -251,11 +251,11 @@ Public Class Bellalor
                 If xNode.Attributes("ExpiryDate").Value <> "" Then
                     ' ExpiryDate must have at least three parts split by "/". A value a/b/cccc
                     ' gives b/cc, and fewer parts raise an error.
-                    Name = xNode.Attributes("ExpiryDate").Value.Split("/")
-                    Expiry_Date = Name(1) & "/" & Right(Name(2), 2)
+                    ExpiryParts = xNode.Attributes("ExpiryDate").Value.Split("/")
+                    Expiry_Date = ExpiryParts(1) & "/" & Right(ExpiryParts(2), 2)
                 End If
 
-                CalculatedROD = "22"
+                PrintStep = "22"
                 Dim sb As New StringBuilder
                 ' The fixed columns are 3+1+15+1+3+1+8+1+8, which is 41 characters. Left
                 ' truncates, so a product code keeps only 3 characters and a formatted rate or
@@ -267,40 +267,40 @@ Public Class Bellalor
                 sb.Append(Left(Format(xNode.Attributes("Rate").Value, "FIXED").PadLeft(8), 8) & " ")
                 sb.Append(Left(Format(xNode.Attributes("Amount").Value, "FIXED").PadLeft(8), 8))
                 file.WriteLine(sb.ToString)
-                CalculatedROD = "23"
+                PrintStep = "23"
                 If xNode.Attributes("TaxSymbol").Value <> "" Then
                     ' Only the first Tax value seen for each tax symbol is kept; later items with
                     ' the same symbol are skipped.
-                    If Not tempPaymentTable.ContainsKey(xNode.Attributes("TaxSymbol").Value) Then
-                        tempPaymentTable.Add(xNode.Attributes("TaxSymbol").Value, xNode.Attributes("Tax").Value)
+                    If Not TaxTable.ContainsKey(xNode.Attributes("TaxSymbol").Value) Then
+                        TaxTable.Add(xNode.Attributes("TaxSymbol").Value, xNode.Attributes("Tax").Value)
                     End If
 
                 End If
-                CalculatedROD = "24"
+                PrintStep = "24"
                 ' PDiscountAmt, MRP, Quantity and TransactionAmount must be numeric. An empty
                 ' value raises an error and the error text is returned.
                 Product_Discount += CDbl(xNode.Attributes("PDiscountAmt").Value)
                 Services_Amount += CDbl(xNode.Attributes("MRP").Value * xNode.Attributes("Quantity").Value) - CDbl(xNode.Attributes("TransactionAmount").Value)
             Next
 
-            CalculatedROD = "25"
+            PrintStep = "25"
             Item_Footer = BillPrintHelper.GetBillItemFooter(Print_StoreCode, Con)
             If Item_Footer <> "" Then
                 file.WriteLine(Item_Footer)
             End If
-            CalculatedROD = "26"
-            For ForCounter = 1 To LineFeed
+            PrintStep = "26"
+            For ForCounter = 1 To LineWidth
                 file.Write("*")
             Next
             file.WriteLine()
-            CalculatedROD = "27"
+            PrintStep = "27"
             ' The summary row holds the VAT total, the pack count right-aligned to 13 and the
             ' summed positive amounts.
-            file.WriteLine("VAT:".PadLeft(0) & XHeader.Attributes("TotalVAT").Value & Packs.ToString.PadLeft(13) & " Total:" & Format(Product_Price, "FIXED").PadLeft(11))
-            For ForCounter = 1 To LineFeed
+            file.WriteLine("VAT:".PadLeft(0) & XHeader.Attributes("TotalVAT").Value & Packs.ToString.PadLeft(13) & " Total:" & Format(Total_Amount, "FIXED").PadLeft(11))
+            For ForCounter = 1 To LineWidth
                 file.Write("*")
             Next
-            CalculatedROD = "TotalProdDiscount"
+            PrintStep = "TotalProdDiscount"
             file.WriteLine()
             file.WriteLine("Round:".PadLeft(35) & XHeader.Attributes("ROD").Value)
             ' The balance is shown beside the tender heading only when it is not zero.
@@ -335,7 +335,7 @@ Public Class Bellalor
 
             file.WriteLine("E & OE" & vbCrLf)
             ' The customer name is cut to the 40-character line width.
-            file.WriteLine(Left(XHeader.Attributes("CustomerName").Value, LineFeed))  'Test For Customer Name
+            file.WriteLine(Left(XHeader.Attributes("CustomerName").Value, LineWidth))  'Test For Customer Name
             file.WriteLine("Head Office:12,Sample Road,")
             file.WriteLine("Sample Nagar,Sample City-600 000")
             file.WriteLine("Feedback:store-feedback.example" & vbCrLf)
@@ -348,7 +348,7 @@ Public Class Bellalor
             myStream1.Close()
         Catch ex As Exception
             ' The error text ends with the last step marker, so the failing stage can be traced.
-            PrintResult = Helper.FormatErrorMessage(ex, ErrorMsgFormat.FullException) & " - Error For Bellalor : " & CalculatedROD
+            PrintResult = Helper.FormatErrorMessage(ex, ErrorMsgFormat.FullException) & " - Error For Bellalor : " & PrintStep
         Finally
             ' A print that fails after the file is opened still releases it.
             If myStream1 IsNot Nothing Then myStream1.Close()
