@@ -24,33 +24,23 @@ Public Class Bellalor
     Dim ParamTable As Hashtable
     Public Function CreatePrint() As Object Implements Shopaid.Interfaces.IBillPrint.CreatePrint
         'Declare the variables ===================================================================================================
-        Dim xPrintDocument As New XmlDocument
         Dim ForCounter As Integer = 0
         Dim LineWidth As Integer = 40
-        Dim PrintLine, Item_Header, Item_Footer, CashDrawerSQ, Product_Description, Expiry_Date, ItemData As String
+        Dim PrintLine, Item_Header, Item_Footer, CashDrawerSQ, Expiry_Date As String
         Dim Total_Amount As Double
         PrintLine = ""
-        Product_Description = ""
-        Dim TestMrp, Deal_Pack, PrintStep As String
+        Dim PrintStep As String
         Dim Packs As Integer = 0
         Dim Services_Amount As Double = 0
-        Dim CashDrawerNum, ProdCode, TestValue As String
-        Deal_Pack = ""
-        Dim RoundButton As Double, RodValue As Double = 0
-        Dim FloorValue, CeilingValue As Double
+        Dim CashDrawerNum, ProdCode As String
         Dim ExpiryParts() As String
         Dim Product_Qty As Integer = 0
         Dim Product_Discount As Double = 0
         Dim Loyalty_Amount As Double = 0
         Dim FileName, FullFileName, Bill_Title As String
         Dim myStream1 As FileStream = Nothing
-        Dim TestType() As String
-
-        Dim ItemLoopCount As Integer
         '==========================================================================================================================
         Try
-            'Get the PrintedData
-            ItemData = ""
             ' PrintStep is a step marker, not a value: it is reassigned before each stage so
             ' the error text built in the Catch shows which stage failed.
             PrintStep = "1"
@@ -91,7 +81,7 @@ Public Class Bellalor
             XProducts = ItemDocument.DocumentElement.SelectNodes("//BillInfo/Product")
 
             PrintStep = "7"
-            Dim ResultData, xFranName, StoreAddress As String
+            Dim ResultData, xFranName As String
             Dim xStore As XmlNode
             ResultData = Fennoren.Web.Help.Helper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", Print_StoreCode)
             PrintStep = "8"
@@ -128,7 +118,6 @@ Public Class Bellalor
                     If Helper.GetOptionValue(2, 154, Print_StoreCode, Con, Nothing) = 0 Then
                         CashDrawerNum = Helper.GetOptionValue(2, 92, Print_StoreCode, Con, Nothing)
                         If CashDrawerNum <> "" Then
-                            CashDrawerSQ = Nothing
                             CashDrawerSQ = BillPrintHelper.GetCashDrawerSeq(CashDrawerNum)
                             file.WriteLine(CashDrawerSQ)
                         End If
@@ -237,8 +226,6 @@ Public Class Bellalor
             ' quantities go to Loyalty_Amount, and zero quantities add to neither.
             For Each xNode As XmlNode In XProducts
                 'Write Products Info
-                ItemLoopCount += 1
-                Dim Product_Name As String
                 If Val(xNode.Attributes("Quantity").Value) > 0 Then
                     Total_Amount += xNode.Attributes("Amount").Value
                     Packs += Val(xNode.Attributes("Quantity").Value)
@@ -326,7 +313,6 @@ Public Class Bellalor
                         End Using
                     End With
                 End Using
-                Dim Paymentcount As Integer = dtPayments.Rows.Count
                 For PaymentLoop As Integer = 0 To dtPayments.Rows.Count - 1
                     ' Each payment prints as mode:amount, so 1234.5 becomes "1,234.50".
                     file.WriteLine(dtPayments.Rows(PaymentLoop)("PaymentMode") & ":".PadLeft(0) & Format(dtPayments.Rows(PaymentLoop)("Amount"), "##,##0.00"))
