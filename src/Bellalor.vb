@@ -110,7 +110,6 @@ Public Class Bellalor
 
             PrintStep = "12"
             If Type <> "BillCopy" And Type <> "InvoiceCopy" Then
-                'Print Date Time
                 ForCounter = Helper.GetOptionValue(2, 91, Print_StoreCode, Con, Nothing)
                 ' The cash drawer sequence goes first in the file, and only when option 91 is 1,
                 ' option 154 is 0 and option 92 is not empty.
@@ -127,14 +126,14 @@ Public Class Bellalor
             ' Centering pads to half the width plus half the text length. A 10-character name
             ' gives 20 + 5 = 25, so 15 spaces come first. The ESC G prefix is added after padding,
             ' so it is not counted in the width.
-            file.WriteLine(Chr(27) & "G" & xFranName.PadLeft(CDbl(LineWidth / 2 + (xFranName.Length / 2))))
+            file.WriteLine(Chr(27) & "G" & xFranName.PadLeft(LineWidth / 2 + (xFranName.Length / 2)))
 
             PrintStep = "13"
             Dim sb2 As New StringBuilder
             If xStore.Attributes("Address1").Value <> "" Then
                 sb2.Append(xStore.Attributes("Address1").Value & ",")
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(LineWidth / 2 + (sb2.ToString.Length / 2)))
 
             sb2 = New StringBuilder
             ' City is compared as a number, so it must be numeric; a non-numeric value raises an
@@ -145,13 +144,13 @@ Public Class Bellalor
             If xStore.Attributes("Pincode").Value <> "" Then
                 sb2.Append("-" & xStore.Attributes("Pincode").Value & ",")
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(LineWidth / 2 + (sb2.ToString.Length / 2)))
 
             sb2 = New StringBuilder
             If xStore.Attributes("LandLine").Value <> "" Then
                 sb2.Append("PH: " & xStore.Attributes("LandLine").Value)
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(LineWidth / 2 + (sb2.ToString.Length / 2)))
             PrintStep = "14"
             sb2 = New StringBuilder
             sb2.Append("TIN#")
@@ -164,7 +163,7 @@ Public Class Bellalor
             If xStore.Attributes("CSTNumber").Value <> Nothing Then
                 sb2.Append(xStore.Attributes("CSTNumber").Value)
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(LineWidth / 2 + (sb2.ToString.Length / 2)))
 
             PrintStep = "15"
             sb2 = New StringBuilder
@@ -172,9 +171,9 @@ Public Class Bellalor
             If xStore.Attributes("DLNumber").Value <> Nothing Then
                 sb2.Append(xStore.Attributes("DLNumber").Value)
             End If
-            file.WriteLine(sb2.ToString.PadLeft(CDbl(LineWidth / 2 + (sb2.ToString.Length / 2))))
+            file.WriteLine(sb2.ToString.PadLeft(LineWidth / 2 + (sb2.ToString.Length / 2)))
 
-            file.WriteLine(Bill_Title.PadLeft(CDbl(LineWidth / 2 + (Bill_Title.Length / 2))))
+            file.WriteLine(Bill_Title.PadLeft(LineWidth / 2 + (Bill_Title.Length / 2)))
 
             ' Writes 15 spaces, then 11 dashes (15 to 25 inclusive), as a rule under the title.
             file.Write("".PadLeft(15))
@@ -247,7 +246,7 @@ Public Class Bellalor
                 ' The fixed columns are 3+1+15+1+3+1+8+1+8, which is 41 characters. Left
                 ' truncates, so a product code keeps only 3 characters and a formatted rate or
                 ' amount longer than 8 characters loses trailing digits.
-                sb.Append(Left(xNode.Attributes("ProductCode").Value.PadLeft(0), 3) & " ")
+                sb.Append(Left(xNode.Attributes("ProductCode").Value, 3) & " ")
                 sb.Append(Left(xNode.Attributes("ProductName").Value.PadLeft(15), 15) & " ")
                 sb.Append(Left(xNode.Attributes("Quantity").Value.PadLeft(3), 3) & " ")
                 ' FIXED format gives two decimals with no thousands separator.
@@ -283,7 +282,7 @@ Public Class Bellalor
             PrintStep = "27"
             ' The summary row holds the VAT total, the pack count right-aligned to 13 and the
             ' summed positive amounts.
-            file.WriteLine("VAT:".PadLeft(0) & XHeader.Attributes("TotalVAT").Value & Packs.ToString.PadLeft(13) & " Total:" & Format(Total_Amount, "FIXED").PadLeft(11))
+            file.WriteLine("VAT:" & XHeader.Attributes("TotalVAT").Value & Packs.ToString.PadLeft(13) & " Total:" & Format(Total_Amount, "FIXED").PadLeft(11))
             For ForCounter = 1 To LineWidth
                 file.Write("*")
             Next
@@ -292,9 +291,9 @@ Public Class Bellalor
             file.WriteLine("Round:".PadLeft(35) & XHeader.Attributes("ROD").Value)
             ' The balance is shown beside the tender heading only when it is not zero.
             If CDbl(XHeader.Attributes("BalancePaid").Value) <> 0 Then
-                file.WriteLine("TenderDetails:-".PadLeft(0) & "Balance: ".PadLeft(20) & XHeader.Attributes("BalancePaid").Value)
+                file.WriteLine("TenderDetails:-" & "Balance: ".PadLeft(20) & XHeader.Attributes("BalancePaid").Value)
             Else
-                file.WriteLine("TenderDetails:-".PadLeft(0))
+                file.WriteLine("TenderDetails:-")
             End If
 
             ' Payments are read with the same four keys as the bill header and items.
@@ -315,7 +314,7 @@ Public Class Bellalor
                 End Using
                 For PaymentLoop As Integer = 0 To dtPayments.Rows.Count - 1
                     ' Each payment prints as mode:amount, so 1234.5 becomes "1,234.50".
-                    file.WriteLine(dtPayments.Rows(PaymentLoop)("PaymentMode") & ":".PadLeft(0) & Format(dtPayments.Rows(PaymentLoop)("Amount"), "##,##0.00"))
+                    file.WriteLine(dtPayments.Rows(PaymentLoop)("PaymentMode") & ":" & Format(dtPayments.Rows(PaymentLoop)("Amount"), "##,##0.00"))
                 Next
             End Using
 
